@@ -264,9 +264,9 @@ Friend Class SignatureTrackingClient
             If packageNode.SelectNodes("./PackageWeight/UnitOfMeasurement/Code").Count <> 0 Then response.PackageInfo.WeightUnitCode = packageNode.SelectSingleNode("./PackageWeight/UnitOfMeasurement/Code").InnerText.Trim.ToUpper()
 
             If packageNode.SelectNodes("./Activity/Status/StatusType/Code").Count <> 0 Then response.PackageInfo.ActivityInformation.StatusCodeText = packageNode.SelectSingleNode("./Activity/Status/StatusType/Code").InnerText.Trim.ToUpper()
-            If packageNode.SelectNodes("./Activity/Status/StatusType/Description").Count <> 0 Then response.PackageInfo.ActivityInformation.StatusDescriptionText = packageNode.SelectSingleNode("./Activity/Status/StatusType/Description").InnerText.Trim.ToUpper()
-            If packageNode.SelectNodes("./Activity/Time").Count <> 0 Then response.PackageInfo.ActivityInformation.ScanTimeText = packageNode.SelectSingleNode("./Activity/Time").InnerText.Trim()
-            If packageNode.SelectNodes("./Activity/Date").Count <> 0 Then response.PackageInfo.ActivityInformation.ScanDateText = packageNode.SelectSingleNode("./Activity/Date").InnerText.Trim()
+            If packageNode.SelectNodes("./Activity/Status/StatusType/Description").Count <> 0 Then response.PackageInfo.ActivityInformation.StatusDescText = packageNode.SelectSingleNode("./Activity/Status/StatusType/Description").InnerText.Trim.ToUpper()
+            If packageNode.SelectNodes("./Activity/Time").Count <> 0 Then response.PackageInfo.ActivityInformation.ActivityTimeText = packageNode.SelectSingleNode("./Activity/Time").InnerText.Trim()
+            If packageNode.SelectNodes("./Activity/Date").Count <> 0 Then response.PackageInfo.ActivityInformation.ActivityDateText = packageNode.SelectSingleNode("./Activity/Date").InnerText.Trim()
 
             If packageNode.SelectNodes("./Activity/ActivityLocation/Address/AddressLine1").Count <> 0 Then response.PackageInfo.ActivityInfo.Line1Text = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./Activity/ActivityLocation/Address/AddressLine1").InnerText.Trim().ToUpper)
             If packageNode.SelectNodes("./Activity/ActivityLocation/Address/AddressLine2").Count <> 0 Then response.PackageInfo.ActivityInfo.Line2Text = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./Activity/ActivityLocation/Address/AddressLine2").InnerText.Trim().ToUpper)
@@ -276,20 +276,20 @@ Friend Class SignatureTrackingClient
             If packageNode.SelectNodes("./Activity/ActivityLocation/Address/PostalCode").Count <> 0 Then response.PackageInfo.ActivityInfo.PostalText = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./Activity/ActivityLocation/Address/PostalCode").InnerText.Trim().ToUpper)
             If packageNode.SelectNodes("./Activity/ActivityLocation/Address/CountryCode").Count <> 0 Then response.PackageInfo.ActivityInfo.CountryText = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./Activity/ActivityLocation/Address/CountryCode").InnerText.Trim().ToUpper)
             If packageNode.SelectNodes("./Activity/ActivityLocation/SignedForByName").Count <> 0 Then response.PackageInfo.SignedByNameText = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./Activity/ActivityLocation/SignedForByName").InnerText.Trim().ToUpper)
-            If packageNode.SelectNodes("./Activity/ActivityLocation/Description").Count <> 0 Then response.PackageInfo.ActivityInformation.LocationDescriptionText = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./Activity/ActivityLocation/Description").InnerText.Trim().ToUpper)
+            If packageNode.SelectNodes("./Activity/ActivityLocation/Description").Count <> 0 Then response.PackageInfo.ActivityInformation.LocationDescText = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./Activity/ActivityLocation/Description").InnerText.Trim().ToUpper)
             If packageNode.SelectNodes("./Activity/ActivityLocation/Code").Count <> 0 Then response.PackageInfo.ActivityInformation.LocationCodeText = packageNode.SelectSingleNode("./Activity/ActivityLocation/Code").InnerText.Trim().ToUpper
             If packageNode.SelectNodes("./Activity/ActivityLocation/SignatureImage/ImageFormat/Code").Count <> 0 Then response.PackageInfo.ImageCodeText = packageNode.SelectSingleNode("./Activity/ActivityLocation/SignatureImage/ImageFormat/Code").InnerText.Trim.ToUpper
             If packageNode.SelectNodes("./Activity/ActivityLocation/SignatureImage/ImageFormat/Description").Count <> 0 Then response.PackageInfo.ImageDescriptionText = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./Activity/ActivityLocation/SignatureImage/ImageFormat/Description").InnerText.Trim.ToUpper)
 
-            ' CodFound becomes True when a COD element exists, even if none of its children
+            ' CodFlagSet becomes True when a COD element exists, even if none of its children
             ' are present.
-            If packageNode.SelectNodes("./PackageServiceOptions/COD").Count <> 0 Then response.PackageInfo.CODInformation.CodFound = True
-            If packageNode.SelectNodes("./PackageServiceOptions/COD/CODStatus").Count <> 0 Then response.PackageInfo.CODInformation.CodStatusText = packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODStatus").InnerText.Trim.ToUpper()
-            If packageNode.SelectNodes("./PackageServiceOptions/COD/CODAmount/MonetaryValue").Count <> 0 Then response.PackageInfo.CODInformation.CodAmountValue = CDec(packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODAmount/MonetaryValue").InnerText.Trim())
+            If packageNode.SelectNodes("./PackageServiceOptions/COD").Count <> 0 Then response.PackageInfo.CODInformation.CodFlagSet = True
+            If packageNode.SelectNodes("./PackageServiceOptions/COD/CODStatus").Count <> 0 Then response.PackageInfo.CODInformation.PaidStatusText = packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODStatus").InnerText.Trim.ToUpper()
+            If packageNode.SelectNodes("./PackageServiceOptions/COD/CODAmount/MonetaryValue").Count <> 0 Then response.PackageInfo.CODInformation.MonetaryAmount = CDec(packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODAmount/MonetaryValue").InnerText.Trim())
             ' The currency text is trimmed and upper-cased before parsing. Enum.Parse without
             ' an ignoreCase argument is case-sensitive and throws ArgumentException on a code
             ' with no matching member, which sends the whole call to the catch below.
-            If packageNode.SelectNodes("./PackageServiceOptions/COD/CODAmount/CurrencyCode").Count <> 0 Then response.PackageInfo.CODInformation.CurrencyCodeValue = CType([Enum].Parse(response.PackageInfo.CODInformation.CurrencyCode.GetType(), packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODAmount/CurrencyCode").InnerText.Trim.ToUpper()), UPSSignatureTrackingService.CurrencyCodes)
+            If packageNode.SelectNodes("./PackageServiceOptions/COD/CODAmount/CurrencyCode").Count <> 0 Then response.PackageInfo.CODInformation.CurrencyUnit = CType([Enum].Parse(response.PackageInfo.CODInformation.CurrencyCode.GetType(), packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODAmount/CurrencyCode").InnerText.Trim.ToUpper()), UPSSignatureTrackingService.CurrencyCodes)
             If packageNode.SelectNodes("./PackageServiceOptions/COD/ControlNumber").Count <> 0 Then response.PackageInfo.CODInformation.ControlNumberText = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./PackageServiceOptions/COD/ControlNumber").InnerText.Trim())
 
             ' Set only after every field above was read without an exception.
