@@ -191,7 +191,7 @@ Module ShippingUtilities
                         cred = New Net.NetworkCredential(ProxySettings.ProxyID, ProxySettings.ProxyPassword)
                     End If
                     If ProxySettings.ProxyPort <> Nothing Then
-                        myProxy = New Net.WebProxy(ProxySettings.ProxyAddress, ProxySettings.ProxyPort)
+                        myProxy = New Net.WebProxy(New UriBuilder(ProxySettings.ProxyAddress) With {.Port = ProxySettings.ProxyPort}.Uri)
                     Else
                         myProxy = New Net.WebProxy(ProxySettings.ProxyAddress)
                     End If

@@ -11,19 +11,23 @@ Friend Class SignatureTrackingClient
 
     ''' <summary>
     ''' The body holds two XML documents back to back, each with its own declaration: the
-    ''' AccessRequest carrying the credentials comes first, then the TrackRequest. Values are
-    ''' appended as they stand, so TrackSignature runs NormalizeTrackingNumber and
-    ''' ValidateCredentials first, and both pass their text through
-    ''' ShippingUtilities.EscapeXmlEntities before it reaches this method.
+    ''' AccessRequest carrying the credentials comes first, then the TrackRequest. The tracking
+    ''' number is appended as it stands, because NormalizeTrackingNumber has already passed it
+    ''' through ShippingUtilities.EscapeXmlEntities; the credentials are escaped here, in copies,
+    ''' so the stored values stay as they were set and every call sends the same text.
     ''' </summary>
     Private Sub BuildRequest(ByRef trackingNumber As String, ByVal license As AccessLicense, ByVal transaction As TrackingTransaction)
+        Dim licenseNumber As String = license.UPSAccessLicenseNumber, userId As String = license.UPSUserID, password As String = license.UPSPassword
+        ShippingUtilities.EscapeXmlEntities(licenseNumber)
+        ShippingUtilities.EscapeXmlEntities(userId)
+        ShippingUtilities.EscapeXmlEntities(password)
 
         'ACCESS REQUEST
         transaction.RequestBuilder.Append("<?xml version=""1.0""?>")
         transaction.RequestBuilder.Append("<AccessRequest xml:lang=""en-US"">")
-        transaction.RequestBuilder.Append("<AccessLicenseNumber>" & license.UPSAccessLicenseNumber & "</AccessLicenseNumber>")
-        transaction.RequestBuilder.Append("<UserId>" & license.UPSUserID & "</UserId>")
-        transaction.RequestBuilder.Append("<Password>" & license.UPSPassword & "</Password>")
+        transaction.RequestBuilder.Append("<AccessLicenseNumber>" & licenseNumber & "</AccessLicenseNumber>")
+        transaction.RequestBuilder.Append("<UserId>" & userId & "</UserId>")
+        transaction.RequestBuilder.Append("<Password>" & password & "</Password>")
         transaction.RequestBuilder.Append("</AccessRequest>")
 
         transaction.RequestBuilder.Append("<?xml version=""1.0""?>")
@@ -344,17 +348,14 @@ Friend Class SignatureTrackingClient
     End Sub
 End Class
 ''' <summary>
-''' Setters ignore Nothing and trim. ValidateCredentials rewrites the stored fields in place, so
-''' the getters BuildRequest reads afterwards return the processed text.
+''' Setters ignore Nothing and trim. The stored fields keep what was set: BuildRequest escapes
+''' copies of them for the request.
 ''' </summary>
 Friend Class AccessLicense
     Private userIdText As String = "" 'UPS User ID
     Private licenseNumberText As String = "" 'UPS Access License Number
     Private passwordText As String = "" 'UPS Password
     Friend Function ValidateCredentials(ByRef message As String) As Boolean
-        ShippingUtilities.EscapeXmlEntities(userIdText)
-        ShippingUtilities.EscapeXmlEntities(passwordText)
-        ShippingUtilities.EscapeXmlEntities(licenseNumberText)
         ' Checked in the order user ID, license number, password, and only the first empty one
         ' is reported.
         If userIdText = "" Then
