@@ -60,7 +60,12 @@ Friend Class PodLetterPrinter
                     ' PrinterSettings is only updated for a non-empty name. A blank value
                     ' leaves the earlier PrinterName in PrinterSettings, but printing is
                     ' refused because Asy is empty.
-                    PrintDocument1.PrinterSettings.PrinterName() = Asy
+                    Try
+                        PrintDocument1.PrinterSettings.PrinterName() = Asy
+                    Catch ex As NullReferenceException
+                        ' Mono takes the name, then throws while loading the settings of a
+                        ' printer that is not installed; IsValid is then False, as on Windows.
+                    End Try
                 End If
             End If
         End Set
@@ -279,8 +284,8 @@ Friend Class PodLetterPrinter
         g.DrawString("Package Weight:", bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 - stringw.Width, CSng((topMargin + 53) + LineInc * lineCount))
         If (PackageToPrint.Weight <> Decimal.Zero) Then
             g.DrawString(PackageToPrint.Weight & " " & PackageToPrint.WeightUnitOfMeasure, bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 + 10, CSng((topMargin + 53) + LineInc * lineCount))
-            lineCount += 0.8
         End If
+        lineCount += 0.8
 
         stringw = g.MeasureString("Shipped or Billed on:", bodyFont)
         g.DrawString("Shipped or Billed on:", bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 - stringw.Width, CSng((topMargin + 53) + LineInc * lineCount))
@@ -393,17 +398,17 @@ Friend Class PodLetterPrinter
         If (zoneName = "Pacific Standard Time") Then
 
             delta = New TimeSpan(3, 0, 0)
-            now = now.Subtract(delta)
+            now = now.Add(delta)
 
         ElseIf (zoneName = "Mountain Standard Time") Then
 
             delta = New TimeSpan(2, 0, 0)
-            now = now.Subtract(delta)
+            now = now.Add(delta)
 
         ElseIf (zoneName = "Central Standard Time") Then
 
             delta = New TimeSpan(1, 0, 0)
-            now = now.Subtract(delta)
+            now = now.Add(delta)
 
         ElseIf (zoneName <> "Eastern Standard Time") Then
 
