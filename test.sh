@@ -6,7 +6,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 missing=()
 for package in mono-complete libgdiplus cups printer-driver-cups-pdf; do
-  dpkg -s "$package" >/dev/null 2>&1 || missing+=("$package")
+  dpkg-query -W -f='${Status}' "$package" 2>/dev/null | grep -q "ok installed" || missing+=("$package")
 done
 if [ ${#missing[@]} -gt 0 ]; then
   apt-get update
