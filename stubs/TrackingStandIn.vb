@@ -10,7 +10,7 @@ Public Class TrackingStandIn
     ''' <summary>The request created last, so a test can read the Timeout and Proxy set on it.</summary>
     Public Shared LastRequest As WebRequest
 
-    Public ReadOnly Port As Integer
+    Private ReadOnly port As Integer
     Private ReadOnly listener As New HttpListener
     Private ReadOnly data As New XmlDocument
 
@@ -18,9 +18,9 @@ Public Class TrackingStandIn
         data.Load(Path.Combine(Path.GetDirectoryName(New Uri(GetType(TrackingStandIn).Assembly.CodeBase).LocalPath), "TrackingData.xml"))
         Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
         probe.Start()
-        Port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        listener.Prefixes.Add("http://127.0.0.1:" & Port & "/")
+        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         For Each host As XmlElement In data.SelectNodes("/TrackingData/Host")
             WebRequest.RegisterPrefix("https://" & host.GetAttribute("Name") & "/", Me)
         Next
@@ -39,7 +39,7 @@ Public Class TrackingStandIn
 
     ''' <summary>Sends https://HOST/PATH to http://127.0.0.1:PORT/HOST/PATH.</summary>
     Public Function Create(ByVal uri As Uri) As WebRequest Implements IWebRequestCreate.Create
-        LastRequest = WebRequest.Create("http://127.0.0.1:" & Port & "/" & uri.Host & uri.AbsolutePath)
+        LastRequest = WebRequest.Create("http://127.0.0.1:" & port & "/" & uri.Host & uri.AbsolutePath)
         Return LastRequest
     End Function
 
