@@ -524,6 +524,8 @@ Friend Class PodLetterPrinter
                 Catch excep As Exception
                     ' Replaces a partly drawn bitmap with a new uncleared one, so a failed
                     ' render never returns half a letter.
+                    g.Dispose()
+                    bmp.Dispose()
                     bmp = New Bitmap(500, 900)
                     bmp.SetResolution(100, 100)
                     errMsg = "FAILED TO GENERATE BITMAP OF POD LETTER: " & excep.ToString
@@ -532,6 +534,7 @@ Friend Class PodLetterPrinter
             End If
         End If
 
+        g.Dispose()
         Return written
 
     End Function

@@ -179,10 +179,8 @@ Module ShippingUtilities
 
                 OS.Timeout = RequestTimeoutMs
                 OS.Method = "POST"
-                ' ContentLength counts characters, but StreamWriter writes UTF-8. Any non-ASCII
-                ' character makes the body longer than declared, and the resulting exception lands
-                ' in the Catch.
-                OS.ContentLength = CType(x, TrackingTransaction).RequestBuilder.ToString.Length
+                ' ContentLength counts the UTF-8 bytes that StreamWriter writes, not characters.
+                OS.ContentLength = System.Text.Encoding.UTF8.GetByteCount(CType(x, TrackingTransaction).RequestBuilder.ToString)
                 OS.ContentType = "application/x-www-form-urlencoded"
                 If ProxySettings.ProxyEnabled Then
                     If ProxySettings.ProxyDomain <> "" Then
@@ -227,7 +225,7 @@ Module ShippingUtilities
 
                 OS.Timeout = RequestTimeoutMs
                 OS.Method = "POST"
-                OS.ContentLength = CType(x, TrackingTransaction).RequestBuilder.ToString.Length
+                OS.ContentLength = System.Text.Encoding.UTF8.GetByteCount(CType(x, TrackingTransaction).RequestBuilder.ToString)
                 OS.ContentType = "application/x-www-form-urlencoded"
                 If ProxySettings.ProxyEnabled Then
                     If ProxySettings.ProxyDomain <> "" Then
@@ -276,11 +274,11 @@ Module ShippingUtilities
     ''' </summary>
     Friend Function DecodeXmlEntities(ByVal xs As String) As String
         If IsNothing(xs) Then Return ""
-        xs = xs.Replace("&amp;", "&")
         xs = xs.Replace("&lt;", "<")
         xs = xs.Replace("&gt;", ">")
         xs = xs.Replace("&apos;", "'")
         xs = xs.Replace("&quot;", """")
+        xs = xs.Replace("&amp;", "&")
         Return xs
     End Function
 

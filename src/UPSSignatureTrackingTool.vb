@@ -194,9 +194,9 @@ Friend Class SignatureTrackingClient
             If shipmentNode.SelectNodes("./ShipTo/Address/PostalCode").Count <> 0 Then response.ConsigneeAddress.PostalText = ShippingUtilities.DecodeXmlEntities(shipmentNode.SelectSingleNode("./ShipTo/Address/PostalCode").InnerText.Trim.ToUpper)
             If shipmentNode.SelectNodes("./ShipTo/Address/CountryCode").Count <> 0 Then response.ConsigneeAddress.CountryText = ShippingUtilities.DecodeXmlEntities(shipmentNode.SelectSingleNode("./ShipTo/Address/CountryCode").InnerText.Trim.ToUpper)
 
-            ' CDec parses with the current culture's number settings. Text that does not
-            ' convert throws and ends in the generic extraction error.
-            If shipmentNode.SelectNodes("./ShipmentWeight/Weight").Count <> 0 Then response.ShipmentData.ShipmentWeightAmount = CDec(shipmentNode.SelectSingleNode("./ShipmentWeight/Weight").InnerText.Trim())
+            ' Numbers are parsed with the invariant culture, as the reply writes them. Text that
+            ' does not convert throws and ends in the generic extraction error.
+            If shipmentNode.SelectNodes("./ShipmentWeight/Weight").Count <> 0 Then response.ShipmentData.ShipmentWeightAmount = Decimal.Parse(shipmentNode.SelectSingleNode("./ShipmentWeight/Weight").InnerText.Trim(), Globalization.CultureInfo.InvariantCulture)
             If shipmentNode.SelectNodes("./ShipmentWeight/UnitOfMeasurement/Code").Count <> 0 Then response.ShipmentData.ShipmentWeightUnitCode = shipmentNode.SelectSingleNode("./ShipmentWeight/UnitOfMeasurement/Code").InnerText.Trim.ToUpper()
 
             If shipmentNode.SelectNodes("./Service/Code").Count <> 0 Then response.ShipmentData.ServiceCodeText = shipmentNode.SelectSingleNode("./Service/Code").InnerText.Trim.ToUpper()
@@ -264,7 +264,7 @@ Friend Class SignatureTrackingClient
             End If
 
             If packageNode.SelectNodes("./TrackingNumber").Count <> 0 Then response.PackageInfo.TrackingNumberText = ShippingUtilities.DecodeXmlEntities(packageNode.SelectSingleNode("./TrackingNumber").InnerText.Trim())
-            If packageNode.SelectNodes("./PackageWeight/Weight").Count <> 0 Then response.PackageInfo.WeightAmount = CDec(packageNode.SelectSingleNode("./PackageWeight/Weight").InnerText)
+            If packageNode.SelectNodes("./PackageWeight/Weight").Count <> 0 Then response.PackageInfo.WeightAmount = Decimal.Parse(packageNode.SelectSingleNode("./PackageWeight/Weight").InnerText, Globalization.CultureInfo.InvariantCulture)
             If packageNode.SelectNodes("./PackageWeight/UnitOfMeasurement/Code").Count <> 0 Then response.PackageInfo.WeightUnitCode = packageNode.SelectSingleNode("./PackageWeight/UnitOfMeasurement/Code").InnerText.Trim.ToUpper()
 
             If packageNode.SelectNodes("./Activity/Status/StatusType/Code").Count <> 0 Then response.PackageInfo.ActivityInformation.StatusCodeText = packageNode.SelectSingleNode("./Activity/Status/StatusType/Code").InnerText.Trim.ToUpper()
@@ -289,7 +289,7 @@ Friend Class SignatureTrackingClient
             ' are present.
             If packageNode.SelectNodes("./PackageServiceOptions/COD").Count <> 0 Then response.PackageInfo.CODInformation.CodFlagSet = True
             If packageNode.SelectNodes("./PackageServiceOptions/COD/CODStatus").Count <> 0 Then response.PackageInfo.CODInformation.PaidStatusText = packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODStatus").InnerText.Trim.ToUpper()
-            If packageNode.SelectNodes("./PackageServiceOptions/COD/CODAmount/MonetaryValue").Count <> 0 Then response.PackageInfo.CODInformation.MonetaryAmount = CDec(packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODAmount/MonetaryValue").InnerText.Trim())
+            If packageNode.SelectNodes("./PackageServiceOptions/COD/CODAmount/MonetaryValue").Count <> 0 Then response.PackageInfo.CODInformation.MonetaryAmount = Decimal.Parse(packageNode.SelectSingleNode("./PackageServiceOptions/COD/CODAmount/MonetaryValue").InnerText.Trim(), Globalization.CultureInfo.InvariantCulture)
             ' The currency text is trimmed and upper-cased before parsing. Enum.Parse without
             ' an ignoreCase argument is case-sensitive and throws ArgumentException on a code
             ' with no matching member, which sends the whole call to the catch below.

@@ -63,7 +63,17 @@ Public Class TrackingTests
     <Fact>
     Public Sub CodAndUndeliveredPackages()
         Dim service = StandInFixture.UnlockedService()
-        Dim cod = service.SignatureTrackPackageTestRequest("1Z12345E0390105056").PackageData
+        ' Numbers in the reply read the same where the culture writes a comma for the decimal point.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Dim cod As Package, delivered As SignatureTrackingResponse
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            cod = service.SignatureTrackPackageTestRequest("1Z12345E0390105056").PackageData
+            delivered = service.SignatureTrackPackageTestRequest("1Z12345E5991872040")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal({5.5D, 5.5D}, {delivered.ShipmentData.Weight, delivered.PackageData.Weight})
         Assert.True(cod.CODInformation.CODFlag)
         Assert.Equal("PAID", cod.CODInformation.PaidStatus)
         Assert.Equal(125.4D, cod.CODInformation.MonetaryValue)
@@ -87,6 +97,10 @@ Public Class TrackingTests
         Assert.False(refused.TransactionSuccessful)
         Assert.Equal("250002 INVALID AUTHENTICATION INFORMATION.", refused.TransactionErrorCode & " " & refused.TransactionErrorMessage)
         service.UPSPassword = "p&ss"
+        service.UPSUserID = "José"  ' more bytes in UTF-8 than characters: the server still reads the whole body
+        Dim accented = service.SignatureTrackPackageTestRequest("1Z12345E5991872040")
+        Assert.Equal("250002 INVALID AUTHENTICATION INFORMATION.", accented.TransactionErrorCode & " " & accented.TransactionErrorMessage)
+        service.UPSUserID = "standin-user"
 
         Dim twoPackages = service.SignatureTrackPackageTestRequest("1Z12345E6605272243")
         Assert.False(twoPackages.TransactionSuccessful)
