@@ -27,7 +27,7 @@ Friend Class PodLetterPrinter
     ''' units.
     ''' </summary>
     Private LineInc As Integer = 30   'initialize the line increment (this can be adjusted to the font size)
-    Private Asy As String = "" 'initialized as empty but will hold the printer name
+    Private assignedPrinterName As String = "" 'initialized as empty but will hold the printer name
     Private PrintMutex As New System.Threading.Mutex()
 
     Private ResponseToPrint As SignatureTrackingResponse
@@ -49,19 +49,19 @@ Friend Class PodLetterPrinter
     ''' <remarks>Wrapper for PrintDocument.PrinterSettings.PrinterName property</remarks>
     Friend Property AssignedPrinter() As String
         Get
-            Return Asy
+            Return assignedPrinterName
         End Get
         Set(ByVal value As String)
             ' Nothing leaves the previous name in place. A blank or whitespace value empties
-            ' Asy, so IsPrinterAssigned becomes False.
+            ' assignedPrinterName, so IsPrinterAssigned becomes False.
             If Not IsNothing(value) Then
-                Asy = value.Trim()
-                If Asy <> "" Then
+                assignedPrinterName = value.Trim()
+                If assignedPrinterName <> "" Then
                     ' PrinterSettings is only updated for a non-empty name. A blank value
                     ' leaves the earlier PrinterName in PrinterSettings, but printing is
-                    ' refused because Asy is empty.
+                    ' refused because assignedPrinterName is empty.
                     Try
-                        PrintDocument1.PrinterSettings.PrinterName() = Asy
+                        PrintDocument1.PrinterSettings.PrinterName = assignedPrinterName
                     Catch ex As NullReferenceException
                         ' Mono takes the name, then throws while loading the settings of a
                         ' printer that is not installed; IsValid is then False, as on Windows.
@@ -78,7 +78,7 @@ Friend Class PodLetterPrinter
     ''' <remarks>If not assigned, Print Method fails and returns an error</remarks>
     Friend ReadOnly Property IsPrinterAssigned() As Boolean
         Get
-            Return (Asy <> "")
+            Return (assignedPrinterName <> "")
         End Get
     End Property
 
@@ -108,7 +108,7 @@ Friend Class PodLetterPrinter
     ''' <value>String containing the assigned printer name.</value>
     Public ReadOnly Property GetAssignedPrinterName() As String
         Get
-            Return Asy
+            Return assignedPrinterName
         End Get
     End Property
 
@@ -449,7 +449,7 @@ Friend Class PodLetterPrinter
             If (IsPrinterAssigned = False) Then
                 errMsg = "PRINTER IS NOT ASSIGNED"
             ElseIf (IsAssignedPrinterValid() = False) Then
-                errMsg = "ASSIGNED PRINTER '" & Asy & "' IS NOT VALID"
+                errMsg = "ASSIGNED PRINTER '" & assignedPrinterName & "' IS NOT VALID"
             ElseIf (servObj.IsDLLUnlocked = False) Then
                 errMsg = "DLL HAS NOT BEEN UNLOCKED"
             Else
