@@ -8,12 +8,12 @@ Friend Class PodLetterPrinter
 
     Private WithEvents PrintDocument1 As New System.Drawing.Printing.PrintDocument
 
-    Private epodImage As Image
+    Private logo As Image
     Private banner As Image
 
 
     Private Const strBanner As String = "ups_banner.gif"
-    Private Const strEpodImage As String = "ups_logo.gif"
+    Private Const strLogo As String = "ups_logo.gif"
 
     Private bodyFont As Font
     Private fontSizeBody As Integer = 10
@@ -35,7 +35,7 @@ Friend Class PodLetterPrinter
     Sub New()
 
         ExtractInternalResource(strBanner, banner)
-        ExtractInternalResource(strEpodImage, epodImage)
+        ExtractInternalResource(strLogo, logo)
 
         labelFont = New Font(fontNameBody, fontSizeBody, FontStyle.Bold)
         bodyFont = New Font(fontNameBody, fontSizeBody)
@@ -201,7 +201,7 @@ Friend Class PodLetterPrinter
 
         'Draw UPS Logo and banner
         '///////////////////////////////////////////////////////////
-        g.DrawImage(epodImage, leftMargin, topMargin, 43, 53)
+        g.DrawImage(logo, leftMargin, topMargin, 43, 53)
         ' The banner sits 70 units right of the logo's left edge (the logo is 43 wide) and 26
         ' units down.
         g.DrawImage(banner, leftMargin + 70, topMargin + 26, 229, 11)
@@ -594,7 +594,7 @@ Friend Class PodLetterPrinter
         Get
             ' Returns a copy, so callers can change or dispose it without affecting the logo
             ' used for drawing.
-            Return CType(epodImage.Clone(), System.Drawing.Image)
+            Return CType(logo.Clone(), System.Drawing.Image)
         End Get
     End Property
 
