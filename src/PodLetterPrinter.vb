@@ -289,12 +289,12 @@ Friend Class PodLetterPrinter
 
         stringw = g.MeasureString("Shipped or Billed on:", bodyFont)
         g.DrawString("Shipped or Billed on:", bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 - stringw.Width, CSng((topMargin + 53) + LineInc * lineCount))
-        g.DrawString(CSharpDateFormat(ResponseToCheck.ShipmentData.PickUpDate), bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 + 10, CSng((topMargin + 53) + LineInc * lineCount))
+        g.DrawString(FormatUPSDate(ResponseToCheck.ShipmentData.PickUpDate), bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 + 10, CSng((topMargin + 53) + LineInc * lineCount))
         lineCount += 0.8
 
         stringw = g.MeasureString("Delivered on:", bodyFont)
         g.DrawString("Delivered on:", bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 - stringw.Width, CSng((topMargin + 53) + LineInc * lineCount))
-        g.DrawString(CSharpDateFormat(PackageToPrint.ActivityInformation.ActivityDate, PackageToPrint.ActivityInformation.ActivityTime), bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 + 10, CSng((topMargin + 53) + LineInc * lineCount))
+        g.DrawString(FormatUPSDate(PackageToPrint.ActivityInformation.ActivityDate, PackageToPrint.ActivityInformation.ActivityTime), bodyFont, Brushes.Black, (rightMargin + leftMargin) * 0.4 + 10, CSng((topMargin + 53) + LineInc * lineCount))
 
         'Print Delivered To: and address lines
         lineCount += 0.8
@@ -549,7 +549,7 @@ Friend Class PodLetterPrinter
     ''' <remarks>strDateToConvert is in the YYYYMMDD format, strActivityTime in the HHMMSS format.
     ''' Return string is in the format MMM dd, yyyy without a time, or MMM dd, yyyy hh:mm tt
     ''' with a time.  If the strings are wrong-sized or invalid, returns an empty string.</remarks>
-    Private Function CSharpDateFormat(ByVal strDateToConvert As String, Optional ByVal strActivityTime As String = "") As String
+    Private Function FormatUPSDate(ByVal strDateToConvert As String, Optional ByVal strActivityTime As String = "") As String
         Dim newDate As DateTime
         Dim ToStringReady As String
         Dim e As Exception
