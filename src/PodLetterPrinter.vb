@@ -1,6 +1,3 @@
-Imports System.Drawing.Graphics
-
-
 Friend Class PodLetterPrinter
     'Printing Methods Reference: 
     'MSDN Article, "BASIC:   Send a Text File to the Printer by Using Visual Basic .NET"
@@ -552,7 +549,6 @@ Friend Class PodLetterPrinter
     Private Function FormatUPSDate(ByVal strDateToConvert As String, Optional ByVal strActivityTime As String = "") As String
         Dim newDate As DateTime
         Dim ToStringReady As String
-        Dim e As Exception
 
         ' A Nothing date returns "" before Length is read.
         If IsNothing(strDateToConvert) Then Return ""
@@ -573,7 +569,7 @@ Friend Class PodLetterPrinter
                 ToStringReady = Format(newDate, "MMM dd, yyyy hh:mm tt")
             End If
 
-        Catch e
+        Catch
             ToStringReady = ""
         End Try
 
@@ -642,7 +638,7 @@ Friend Class PodLetterPrinter
         Dim EXENameSpace As String = ""
 
 
-        EXENameSpace = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name.ToString
+        EXENameSpace = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
         thisAssembly = System.Reflection.Assembly.GetExecutingAssembly
         ' The manifest resource name is the assembly name, a dot, then the file name. If no
         ' such resource exists, GetManifestResourceStream returns Nothing and FromStream
