@@ -42,13 +42,13 @@ Module ShippingUtilities
     Private _Regex_EmailAddressCollection As Regex
 
     Friend Function FormatMonthYear(ByVal d As Date) As String
-        If IsNothing(d) Then : Return "" : End If
+        If IsNothing(d) Then Return ""
         ' Month as two digits, then a four-digit year, with no separator.
         Return Format(d, "MMyyyy")
     End Function
 
     Friend Function FormatCompactDate(ByVal d As Date) As String
-        If IsNothing(d) Then : Return "" : End If
+        If IsNothing(d) Then Return ""
         ' Eight digits, year then month then day, with no separators.
         Return Format(d, "yyyyMMdd")
     End Function
