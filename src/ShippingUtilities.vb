@@ -120,17 +120,17 @@ Module ShippingUtilities
 
 
     ''' <summary>
-    ''' GET request in which RequestBuilder holds the whole URL. Nothing is sent if x.IsError is
-    ''' already set, so an earlier error passes through unchanged.
+    ''' GET request in which RequestBuilder holds the whole URL. Nothing is sent if IsError is already
+    ''' set, so an earlier error passes through unchanged.
     ''' </summary>
-    Friend Sub SendUspsRequest(ByVal x As TrackingTransaction)
-        If Not x.IsError Then
+    Friend Sub SendUspsRequest(ByVal transaction As TrackingTransaction)
+        If Not transaction.IsError Then
             Try
-                Dim OS As System.Net.WebRequest = System.Net.WebRequest.Create(x.RequestBuilder.ToString)
+                Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(transaction.RequestBuilder.ToString)
                 Dim cred As Net.NetworkCredential
                 Dim myProxy As Net.WebProxy
 
-                OS.Timeout = RequestTimeoutMs
+                request.Timeout = RequestTimeoutMs
                 If ProxySettings.ProxyEnabled Then
                     ' In VB, a Nothing string compares equal to "", so an unset domain uses the
                     ' two-argument credential.
@@ -147,21 +147,21 @@ Module ShippingUtilities
                         myProxy = New Net.WebProxy(ProxySettings.ProxyAddress)
                     End If
                     myProxy.Credentials = cred
-                    OS.Proxy = myProxy
+                    request.Proxy = myProxy
                 End If
 
-                Dim _FromServer As New System.IO.StreamReader(OS.GetResponse.GetResponseStream)
+                Dim _FromServer As New System.IO.StreamReader(request.GetResponse.GetResponseStream)
                 ' Must come before LoadXml, so parsing the response cannot fetch external DTDs or
                 ' entities.
-                x.XMLResponse.XmlResolver = Nothing
-                x.XMLResponse.LoadXml(_FromServer.ReadToEnd)
+                transaction.XMLResponse.XmlResolver = Nothing
+                transaction.XMLResponse.LoadXml(_FromServer.ReadToEnd)
                 _FromServer.Close()
             Catch ex As Exception
                 ' Every failure, from network to parsing, ends here. The exception detail is
                 ' dropped, and XMLResponse is replaced so no partly loaded document is left.
-                x.IsError = True
-                x.TransactionErrorMessage = "ERROR COMMUNICATING WITH USPS"
-                x.XMLResponse = New System.Xml.XmlDocument
+                transaction.IsError = True
+                transaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH USPS"
+                transaction.XMLResponse = New System.Xml.XmlDocument
             End Try
         End If
     End Sub
@@ -170,18 +170,18 @@ Module ShippingUtilities
     ''' POST form of the request. Method, length and type must be set before GetRequestStream,
     ''' because they cannot change once the stream is open.
     ''' </summary>
-    Friend Sub PostUpsRequest(ByVal x As TrackingTransaction, ByVal TargetURL As String)
-        If Not x.IsError Then
+    Friend Sub PostUpsRequest(ByVal transaction As TrackingTransaction, ByVal TargetURL As String)
+        If Not transaction.IsError Then
             Try
-                Dim OS As System.Net.WebRequest = System.Net.WebRequest.Create(TargetURL)
+                Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(TargetURL)
                 Dim cred As Net.NetworkCredential
                 Dim myProxy As Net.WebProxy
 
-                OS.Timeout = RequestTimeoutMs
-                OS.Method = "POST"
+                request.Timeout = RequestTimeoutMs
+                request.Method = "POST"
                 ' ContentLength counts the UTF-8 bytes that StreamWriter writes, not characters.
-                OS.ContentLength = System.Text.Encoding.UTF8.GetByteCount(CType(x, TrackingTransaction).RequestBuilder.ToString)
-                OS.ContentType = "application/x-www-form-urlencoded"
+                request.ContentLength = System.Text.Encoding.UTF8.GetByteCount(transaction.RequestBuilder.ToString)
+                request.ContentType = "application/x-www-form-urlencoded"
                 If ProxySettings.ProxyEnabled Then
                     If ProxySettings.ProxyDomain <> "" Then
                         cred = New Net.NetworkCredential(ProxySettings.ProxyID, ProxySettings.ProxyPassword, ProxySettings.ProxyDomain)
@@ -194,21 +194,21 @@ Module ShippingUtilities
                         myProxy = New Net.WebProxy(ProxySettings.ProxyAddress)
                     End If
                     myProxy.Credentials = cred
-                    OS.Proxy = myProxy
+                    request.Proxy = myProxy
                 End If
 
-                Dim _ToServer As New System.IO.StreamWriter(OS.GetRequestStream)
-                _ToServer.Write(CType(x, TrackingTransaction).RequestBuilder.ToString)
+                Dim _ToServer As New System.IO.StreamWriter(request.GetRequestStream)
+                _ToServer.Write(transaction.RequestBuilder.ToString)
                 ' Closing the writer sends the body. It has to happen before GetResponse.
                 _ToServer.Close()
-                Dim _FromServer As New System.IO.StreamReader(OS.GetResponse.GetResponseStream)
-                x.XMLResponse.XmlResolver = Nothing
-                x.XMLResponse.LoadXml(_FromServer.ReadToEnd)
+                Dim _FromServer As New System.IO.StreamReader(request.GetResponse.GetResponseStream)
+                transaction.XMLResponse.XmlResolver = Nothing
+                transaction.XMLResponse.LoadXml(_FromServer.ReadToEnd)
                 _FromServer.Close()
             Catch ex As Exception
-                x.IsError = True
-                x.TransactionErrorMessage = "ERROR COMMUNICATING WITH UPS"
-                x.XMLResponse = New System.Xml.XmlDocument
+                transaction.IsError = True
+                transaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH UPS"
+                transaction.XMLResponse = New System.Xml.XmlDocument
             End Try
         End If
     End Sub
@@ -216,17 +216,17 @@ Module ShippingUtilities
     ''' <summary>
     ''' Same steps as PostUpsRequest. Only the error message differs.
     ''' </summary>
-    Friend Sub PostDhlRequest(ByVal x As TrackingTransaction, ByVal TargetURL As String)
-        If Not x.IsError Then
+    Friend Sub PostDhlRequest(ByVal transaction As TrackingTransaction, ByVal TargetURL As String)
+        If Not transaction.IsError Then
             Try
-                Dim OS As System.Net.WebRequest = System.Net.WebRequest.Create(TargetURL)
+                Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(TargetURL)
                 Dim cred As Net.NetworkCredential
                 Dim myProxy As Net.WebProxy
 
-                OS.Timeout = RequestTimeoutMs
-                OS.Method = "POST"
-                OS.ContentLength = System.Text.Encoding.UTF8.GetByteCount(CType(x, TrackingTransaction).RequestBuilder.ToString)
-                OS.ContentType = "application/x-www-form-urlencoded"
+                request.Timeout = RequestTimeoutMs
+                request.Method = "POST"
+                request.ContentLength = System.Text.Encoding.UTF8.GetByteCount(transaction.RequestBuilder.ToString)
+                request.ContentType = "application/x-www-form-urlencoded"
                 If ProxySettings.ProxyEnabled Then
                     If ProxySettings.ProxyDomain <> "" Then
                         cred = New Net.NetworkCredential(ProxySettings.ProxyID, ProxySettings.ProxyPassword, ProxySettings.ProxyDomain)
@@ -239,20 +239,20 @@ Module ShippingUtilities
                         myProxy = New Net.WebProxy(ProxySettings.ProxyAddress)
                     End If
                     myProxy.Credentials = cred
-                    OS.Proxy = myProxy
+                    request.Proxy = myProxy
                 End If
 
-                Dim _ToServer As New System.IO.StreamWriter(OS.GetRequestStream)
-                _ToServer.Write(CType(x, TrackingTransaction).RequestBuilder.ToString)
+                Dim _ToServer As New System.IO.StreamWriter(request.GetRequestStream)
+                _ToServer.Write(transaction.RequestBuilder.ToString)
                 _ToServer.Close()
-                Dim _FromServer As New System.IO.StreamReader(OS.GetResponse.GetResponseStream)
-                x.XMLResponse.XmlResolver = Nothing
-                x.XMLResponse.LoadXml(_FromServer.ReadToEnd)
+                Dim _FromServer As New System.IO.StreamReader(request.GetResponse.GetResponseStream)
+                transaction.XMLResponse.XmlResolver = Nothing
+                transaction.XMLResponse.LoadXml(_FromServer.ReadToEnd)
                 _FromServer.Close()
             Catch ex As Exception
-                x.IsError = True
-                x.TransactionErrorMessage = "ERROR COMMUNICATING WITH DHL"
-                x.XMLResponse = New System.Xml.XmlDocument
+                transaction.IsError = True
+                transaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH DHL"
+                transaction.XMLResponse = New System.Xml.XmlDocument
             End Try
         End If
     End Sub
