@@ -454,7 +454,6 @@ Friend Class TrackingTransaction
     Public Sub New()
         hasError = False
         builder = New System.Text.StringBuilder()
-        hasError = False
         responseDocument = New Xml.XmlDocument()
         errorMessage = ""
         errorCode = ""
